@@ -1079,7 +1079,7 @@ Module modDiskMonitor
             Return CreateFileW(modStrings.StrPtr("\\.\PhysicalDrive" & bPhysicalDisk), GENERIC_READ Or GENERIC_WRITE, FILE_SHARE_READ Or FILE_SHARE_WRITE, 0, OPEN_EXISTING, 0, 0)
         Catch ex As Exception
             WriteLog("Open Disk Handle (" & bPhysicalDisk & ") ERROR: " & ex.Message)
-            Return 0
+            Return INVALID_HANDLE_VALUE
         End Try
     End Function
     ''' <summary>
