@@ -161,6 +161,32 @@ Public Class DiskMonitorTests
     End Sub
 
     <Fact>
+    Public Sub EnableTRIMSetsAndConfirmsTheSettingThroughFsutil()
+        Dim originalPath = Environment.GetEnvironmentVariable("PATH")
+        Dim stubs = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs"))
+        Dim state = IO.Path.Combine(sSettingsDir, "fsutil-state")
+        IO.File.WriteAllText(state, "NTFS=1" & vbLf)
+        Environment.SetEnvironmentVariable("FSUTIL_STATE", state)
+
+        Try
+            Environment.SetEnvironmentVariable("PATH", stubs & IO.Path.PathSeparator & originalPath)
+            Assert.True(EnableTRIM())
+
+            Dim query As New ProcessStartInfo(IO.Path.Combine(stubs, "fsutil"), "behavior query DisableDeleteNotify") With {
+                .UseShellExecute = False, .RedirectStandardOutput = True}
+            Using fsutil = Process.Start(query)
+                Assert.Equal("NTFS DisableDeleteNotify = 0" & vbLf & "ReFS DisableDeleteNotify = 0" & vbLf, fsutil.StandardOutput.ReadToEnd())
+            End Using
+
+            Environment.SetEnvironmentVariable("PATH", originalPath)
+            Assert.False(EnableTRIM())
+        Finally
+            Environment.SetEnvironmentVariable("PATH", originalPath)
+            Environment.SetEnvironmentVariable("FSUTIL_STATE", Nothing)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ProgramStartWithNoDiskDeviceWritesAnEmptyInfoString()
         Dim database = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
                                        "Beldadex Products", "Beldadex Disk Health", "Database")
