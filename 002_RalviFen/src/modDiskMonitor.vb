@@ -2129,7 +2129,7 @@ Module modDiskMonitor
             SMARTData = Nothing
 
             If UBound(SMARTLines) > 0 Then
-                For iLine = UBound(SMARTLines) To 1 Step -1
+                For iLine = UBound(SMARTLines) To 0 Step -1
                     ' Attribute lines always contain spaces, so only the 8-digit yyyyMMdd
                     ' header lines written by SaveSMARTHistory match. Scanning from the end
                     ' finds the newest snapshot.
@@ -2230,7 +2230,7 @@ Module modDiskMonitor
             NVMEData = Nothing
 
             If UBound(NVMELines) > 0 Then
-                For iLine = UBound(NVMELines) To 1 Step -1
+                For iLine = UBound(NVMELines) To 0 Step -1
                     If Len(NVMELines(iLine)) = 8 And Not NVMELines(iLine).Contains(" ") Then
                         Return MakeDateTimeStamp(Val(Left(NVMELines(iLine), 4)), Val(Mid(NVMELines(iLine), 5, 2)), Val(Right(NVMELines(iLine), 2)))
                     End If
