@@ -171,6 +171,9 @@ Module modMain
             End If
 
             If updateApp Then
+                ' Ready was signalled before the service step, so a failed service update is
+                ' reported as well.
+                If Not serviceReady Then SignalUpdate(job, False)
                 CloseInstalledApplication(applicationExecutable)
                 ReplaceExecutable(stagedExecutablePath, applicationExecutable, Nothing)
 

@@ -98,6 +98,27 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub FailedServiceStepIsReportedAfterReady()
+        WriteFile(InstallDir, "BeldadexDiskHealth.exe", "installed")
+        WriteFile(BinaryDir, "BeldadexDiskHealth64.exe", "staged")
+        WriteFile(BinaryDir, "KDHService.exe", "staged service")
+        Dim job = Guid.NewGuid()
+        Dim eventName = "Global\BeldadexDiskHealth.Update." & job.ToString("N")
+
+        ' Mono's named events don't cross processes, so the updater's ApplyUpdates runs in this
+        ' process, as "-app -service -session:1 -job:" runs it. The service can't be stopped here.
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", IO.Path.Combine(Root, "registry"))
+        Using ready As New Threading.EventWaitHandle(False, Threading.EventResetMode.ManualReset, eventName & ".Ready"),
+              failed As New Threading.EventWaitHandle(False, Threading.EventResetMode.ManualReset, eventName & ".Failed")
+            Type.GetType("AlvoVex.modMain, AlvoVex").GetMethod("ApplyUpdates", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {True, True, job, 1})
+
+            Assert.True(ready.WaitOne(0))
+            Assert.True(failed.WaitOne(0))
+        End Using
+        Assert.Equal("staged", ReadFile(InstallDir, "BeldadexDiskHealth.exe"))
+    End Sub
+
+    <Fact>
     Public Sub WithoutAppOrServiceNothingChanges()
         WriteFile(InstallDir, "BeldadexDiskHealth.exe", "installed")
         WriteFile(BinaryDir, "BeldadexDiskHealth64.exe", "staged")
