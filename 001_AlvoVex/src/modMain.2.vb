@@ -94,6 +94,14 @@ Module modMain
 
                     Catch ex As Exception
                         WriteLog("Service update failed: " & ex.Message)
+
+                        ' The service was stopped above, so it is started again with the
+                        ' executable that is in place.
+                        Try
+                            StartService("KDHService")
+                        Catch startException As Exception
+                            WriteLog("Service restart failed: " & startException.Message)
+                        End Try
                     End Try
                 End If
 
@@ -239,7 +247,7 @@ Module modMain
 
             objServiceController.Refresh()
             objServiceController.Stop()
-            objServiceController.WaitForStatus(ServiceControllerStatus.Stopped)
+            objServiceController.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(20))
         End If
     End Sub
 
@@ -252,7 +260,7 @@ Module modMain
 
             objServiceController.Refresh()
             objServiceController.Start()
-            objServiceController.WaitForStatus(ServiceControllerStatus.Running)
+            objServiceController.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(20))
         End If
     End Sub
 
