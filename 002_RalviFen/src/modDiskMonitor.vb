@@ -735,7 +735,7 @@ Module modDiskMonitor
                                                     Optional ByVal bNVMECheck As Boolean = True, _
                                                     Optional ByVal bPerformanceCheck As Boolean = True) As Boolean
         If Not CheckDiskInProgress Then
-            CheckDisksInProgress = True
+            CheckDiskInProgress = True
             Dim lHandle As Integer
             Dim iVolume, iLogicalDrive As Integer
             Dim iResult As Integer
@@ -766,10 +766,12 @@ Module modDiskMonitor
                     ReDim PhysicalDisk(0)
                 End If
                 ' Existing slots are preserved, so SSD status, TRIM status and history stamps
-                ' carry over between scans.
+                ' carry over between scans. A slot that held another drive number starts empty,
+                ' so a disk moved up into it inherits nothing.
                 If iCurrentDisk > UBound(PhysicalDisk) Then
                     ReDim Preserve PhysicalDisk(iCurrentDisk)
                 End If
+                If PhysicalDisk(iCurrentDisk).DeviceNumber <> bPhysicalDisk Then PhysicalDisk(iCurrentDisk) = New PhysicalDiskStructure
                 If PhysicalDisk(iCurrentDisk).Volume Is Nothing Then
                     ReDim PhysicalDisk(iCurrentDisk).Volume(0)
                 End If
@@ -1053,11 +1055,12 @@ Module modDiskMonitor
                 ' Ordinary disk error
                 If lHandle <> -1 Then CloseDiskHandle(lHandle)
                 Return False
+            Finally
+                CheckDiskInProgress = False
             End Try
 
             ' Everything is OK, return physical disk info
             If lHandle <> -1 Then CloseDiskHandle(lHandle)
-            CheckDisksInProgress = False
             Return True
         Else
             Return False
@@ -1559,7 +1562,7 @@ Module modDiskMonitor
     End Sub
     ''' <summary>
     ''' Opens the volume with no access rights and records the disk and partition numbers. False
-    ''' only when the open or the call fails.
+    ''' when the open or the call fails, or the volume is not on a disk.
     ''' </summary>
     Private Function IOCTLStorGetDevice(ByVal sDevice As String, ByRef VolumeInfo As VolumeInfoStructure) As Boolean
         Dim hHandle As Integer
@@ -1570,8 +1573,7 @@ Module modDiskMonitor
             hHandle = GetDevHandle(sDevice)
             If hHandle <> -1 Then
                 If DeviceIoControlStorageDeviceNumber(hHandle, IOCTL_STORAGE_GET_DEVICE_NUMBER, 0, 0, DeviceNumber, Marshal.SizeOf(DeviceNumber), lBytesReturned, 0) Then
-                    ' Only a device type of 7 fills in the volume. The function returns True
-                    ' for other types as well.
+                    ' Only a device type of 7 (a disk) fills in the volume and returns True.
                     If DeviceNumber.DeviceType = 7 Then
                         ' The disk number is stored as text in the GUID field. GetDiskVolumes
                         ' compares it with Val and then overwrites it with the volume path.
@@ -1586,7 +1588,7 @@ Module modDiskMonitor
                     Return False
                 End If
                 CloseDiskHandle(hHandle)
-                Return True
+                Return DeviceNumber.DeviceType = 7
             Else
                 Return False
             End If

@@ -14,7 +14,7 @@ Module modMain
 
     ''' <summary>
     ''' Scan guards: CheckPhysicalDisks keeps to one scan of all disks at a time, and
-    ''' CheckPhysicalDisk reads the guard of a single disk.
+    ''' CheckPhysicalDisk to one disk at a time.
     ''' </summary>
     Public CheckDisksInProgress As Boolean
     Public CheckDiskInProgress As Boolean
