@@ -747,7 +747,7 @@ Module modDiskMonitor
                 lHandle = OpenDiskHandle(bPhysicalDisk)
                 ' -1 means no disk at this drive number. The slot counter is not advanced, so
                 ' the next disk found takes the next slot.
-                If lHandle = -1 Then
+                If lHandle = INVALID_HANDLE_VALUE Then
                     Return False
                 End If
 
@@ -1053,14 +1053,14 @@ Module modDiskMonitor
 
             Catch ex As Exception
                 ' Ordinary disk error
-                If lHandle <> -1 Then CloseDiskHandle(lHandle)
+                If lHandle <> INVALID_HANDLE_VALUE Then CloseDiskHandle(lHandle)
                 Return False
             Finally
                 CheckDiskInProgress = False
             End Try
 
             ' Everything is OK, return physical disk info
-            If lHandle <> -1 Then CloseDiskHandle(lHandle)
+            If lHandle <> INVALID_HANDLE_VALUE Then CloseDiskHandle(lHandle)
             Return True
         Else
             Return False
@@ -1090,7 +1090,7 @@ Module modDiskMonitor
     ''' </summary>
     Private Sub CloseDiskHandle(ByVal lHandle As Integer)
         Try
-            If lHandle <> -1 Then CloseHandle(lHandle)
+            If lHandle <> INVALID_HANDLE_VALUE Then CloseHandle(lHandle)
         Catch ex As Exception
             WriteLog("Close Disk Handle (" & lHandle & ") ERROR: " & ex.Message)
         End Try
@@ -1107,11 +1107,11 @@ Module modDiskMonitor
     Private Function IdentifyDriveUsingStorageQuery(ByVal hDeviceHandle As Integer, ByRef sModel As String, ByRef sVendor As String, ByRef sSerial As String, ByRef bBusType As Byte, Optional ByRef bRemovable As Boolean = False) As Boolean
         Dim dwBytesReturned As Integer
         Try
-            If hDeviceHandle <> -1 Then
+            If hDeviceHandle <> INVALID_HANDLE_VALUE Then
                 Dim query As New STORAGE_PROPERTY_QUERY
                 Dim descriptor As New STORAGE_DEVICE_DESCRIPTOR
-                query.PropertyId = 0 ' StorageDeviceProperty
-                query.QueryType = 0  ' PropertyStandardQuery
+                query.PropertyId = StorageDeviceProperty
+                query.QueryType = PropertyStandardQuery
 
                 If DeviceIoControlStoragePropertyQuery(hDeviceHandle, IOCTL_STORAGE_QUERY_PROPERTY, query, Marshal.SizeOf(query), descriptor, Marshal.SizeOf(descriptor), dwBytesReturned, 0) Then
 
@@ -1181,7 +1181,7 @@ Module modDiskMonitor
         Dim lBytesReturned As Integer
 
         Try
-            If hDeviceHandle <> -1 Then
+            If hDeviceHandle <> INVALID_HANDLE_VALUE Then
                 Dim SendCmd As New SENDCMDINPARAMS_IDREGS
                 Dim SendCmdOut As New SENDCMDOUTPARAMS_IDSECTOR
 
@@ -1226,7 +1226,7 @@ Module modDiskMonitor
     Private Function GetDiskGeometry(ByVal hDeviceHandle As Integer, ByRef DiskGeometry As DISK_GEOMETRY) As Boolean
         Dim lBytesReturned As Integer
         Try
-            If hDeviceHandle <> -1 Then
+            If hDeviceHandle <> INVALID_HANDLE_VALUE Then
                 If DeviceIoControlDiskGeometry(hDeviceHandle, IOCTL_DISK_GET_DRIVE_GEOMETRY, 0, 0, DiskGeometry, Marshal.SizeOf(DiskGeometry), lBytesReturned, IntPtr.Zero) Then
                     Return True
                 Else
@@ -1252,7 +1252,7 @@ Module modDiskMonitor
 
         '// Next, do the io control to the physical disk device, using the logical drive device handle.
         Try
-            If hLogicalDrive <> -1 Then
+            If hLogicalDrive <> INVALID_HANDLE_VALUE Then
                 If DeviceIoControlPerformance(hLogicalDrive, IOCTL_DRIVE_PERFORMANCE, 0, 0, DrivePerformance, Marshal.SizeOf(DrivePerformance), iReturn, 0) Then
                     CloseDiskHandle(hLogicalDrive)
                     Return True
@@ -1571,7 +1571,7 @@ Module modDiskMonitor
 
         Try
             hHandle = GetDevHandle(sDevice)
-            If hHandle <> -1 Then
+            If hHandle <> INVALID_HANDLE_VALUE Then
                 If DeviceIoControlStorageDeviceNumber(hHandle, IOCTL_STORAGE_GET_DEVICE_NUMBER, 0, 0, DeviceNumber, Marshal.SizeOf(DeviceNumber), lBytesReturned, 0) Then
                     ' Only a device type of 7 (a disk) fills in the volume and returns True.
                     If DeviceNumber.DeviceType = 7 Then
@@ -1749,20 +1749,16 @@ Module modDiskMonitor
     ''' called.
     ''' </summary>
     Public Function CheckDiskSeekPenalty(ByVal lDiskHandle As Integer, ByRef bResult As Boolean) As Integer
-        Dim lError As Integer
         Dim lBytesReturned As Integer
         Dim query As New STORAGE_PROPERTY_QUERY
         Dim descriptor As New DEVICE_SEEK_PENALTY_DESCRIPTOR
         Try
-            Dim hDisk As Integer = lDiskHandle
-            Dim dwIoControlCode As Integer = CTL_CODE((45), 1280, 0, 0)  ' IOCTL_STORAGE_QUERY_PROPERTY
-            query.PropertyId = 7              ' StorageDeviceSeekPenaltyProperty
-            query.QueryType = 0              ' PropertyStandardQuery
-            If DeviceIoControlSeekPenalty(hDisk, dwIoControlCode, query, Marshal.SizeOf(query), descriptor, Marshal.SizeOf(descriptor), lBytesReturned, IntPtr.Zero) = 0 Then
+            query.PropertyId = StorageDeviceSeekPenaltyProperty
+            query.QueryType = PropertyStandardQuery
+            If DeviceIoControlSeekPenalty(lDiskHandle, IOCTL_STORAGE_QUERY_PROPERTY, query, Marshal.SizeOf(query), descriptor, Marshal.SizeOf(descriptor), lBytesReturned, IntPtr.Zero) = 0 Then
                 ' Err.LastDllError holds the Win32 error here because Declare functions record
                 ' the last error.
-                lError = Err.LastDllError
-                Return lError
+                Return Err.LastDllError
             Else
                 If descriptor.IncursSeekPenalty Then
                     bResult = True
@@ -1783,15 +1779,13 @@ Module modDiskMonitor
     ''' </summary>
     Public Function CheckDiskRotationRate(ByVal lDiskHandle As Integer, ByRef bIsSSD As Boolean) As Integer
         Try
-            Dim hDisk As Integer = lDiskHandle
-            Dim dwIoControlCode As Integer = CTL_CODE((45), 1280, 0, 0)  ' IOCTL_STORAGE_QUERY_PROPERTY
             Dim query As New STORAGE_PROPERTY_QUERY
             query.PropertyId = 12          ' StorageDeviceMediaRotationRateProperty
-            query.QueryType = 0            ' PropertyStandardQuery
+            query.QueryType = PropertyStandardQuery
             Dim descriptor As New DEVICE_MEDIA_ROTATION_RATE_DESCRIPTOR
             Dim bytesReturned As Integer = 0
 
-            Dim bResult As Boolean = DeviceIoControlMediaRotationRate(hDisk, dwIoControlCode, query, Marshal.SizeOf(query), descriptor, Marshal.SizeOf(descriptor), bytesReturned, IntPtr.Zero)
+            Dim bResult As Boolean = DeviceIoControlMediaRotationRate(lDiskHandle, IOCTL_STORAGE_QUERY_PROPERTY, query, Marshal.SizeOf(query), descriptor, Marshal.SizeOf(descriptor), bytesReturned, IntPtr.Zero)
 
             If bResult Then
                 ' Check RPM (0 or 1 typically indicates SSD on Windows 10)
@@ -1837,14 +1831,14 @@ Module modDiskMonitor
     ''' </summary>
     Public Function TRIMSupported(ByVal lDiskHandle As Integer) As Boolean
         Dim query As New STORAGE_PROPERTY_QUERY
-        query.PropertyId = &H8          ' StorageDeviceTrimProperty
-        query.QueryType = 0           ' PropertyStandardQuery
+        query.PropertyId = StorageDeviceTrimProperty
+        query.QueryType = PropertyStandardQuery
         ' The single extra byte of the query is set to zero explicitly.
         query.AdditionalParameters = New Byte() {0}
         Dim descriptor As New DEVICE_TRIM_DESCRIPTOR
         Dim bytesReturned As UInteger = 0
         Try
-            If DeviceIoControlTRIM(lDiskHandle, IOCTL_STORAGE_QUERY_PROPERTY, query, CType(Marshal.SizeOf(query), UInteger), descriptor, CType(Marshal.SizeOf(descriptor), UInteger), bytesReturned, IntPtr.Zero) Then
+            If DeviceIoControlTRIM(lDiskHandle, IOCTL_STORAGE_QUERY_PROPERTY, query, Marshal.SizeOf(query), descriptor, Marshal.SizeOf(descriptor), bytesReturned, IntPtr.Zero) Then
                 ' A reply shorter than the descriptor counts as no TRIM.
                 If bytesReturned >= Marshal.SizeOf(descriptor) Then
                     Return descriptor.TrimEnabled
@@ -1864,7 +1858,7 @@ Module modDiskMonitor
         Dim lBytesReturned As UInteger = 0
 
         Try
-            If lDiskHandle <> -1 Then
+            If lDiskHandle <> INVALID_HANDLE_VALUE Then
                 Dim request As New STORAGE_PROTOCOL_SPECIFIC_DATA
                 request.PropertyId = STORAGE_DEVICE_PROTOCOL_SPECIFIC_PROPERTY
                 request.QueryType = PROPERTY_STANDARD_QUERY
@@ -1877,7 +1871,7 @@ Module modDiskMonitor
                 ' 12 fields of 4 bytes plus the 4096-byte buffer give 4144, and 4144 − 8 −
                 ' 4096 = 40. LogBuffer therefore starts 40 bytes after ProtocolType.
                 Dim dataOffset As Integer = Marshal.SizeOf(GetType(STORAGE_PROTOCOL_SPECIFIC_DATA)) - 8 - MAX_LOG_SIZE
-                request.ProtocolDataOffset = CUInt(dataOffset)
+                request.ProtocolDataOffset = dataOffset
                 request.ProtocolDataLength = MAX_LOG_SIZE
 
                 Dim ioctlCode As UInteger = CTL_CODE(IOCTL_STORAGE_BASE, &H500, METHOD_BUFFERED, FILE_ANY_ACCESS)
@@ -1891,7 +1885,7 @@ Module modDiskMonitor
                 Dim pOutputBuffer As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(request)) ' Output is same size in this case
 
                 ' Call DeviceIoControl
-                If DeviceIoControlGetNVMeLog(New IntPtr(lDiskHandle), ioctlCode, pInputBuffer, CUInt(Marshal.SizeOf(request)), pOutputBuffer, CUInt(Marshal.SizeOf(request)), lBytesReturned, IntPtr.Zero) Then
+                If DeviceIoControlGetNVMeLog(New IntPtr(lDiskHandle), ioctlCode, pInputBuffer, Marshal.SizeOf(request), pOutputBuffer, Marshal.SizeOf(request), lBytesReturned, IntPtr.Zero) Then
                     ' Read output structure
                     Dim outputObj = Marshal.PtrToStructure(pOutputBuffer, GetType(STORAGE_PROTOCOL_SPECIFIC_DATA))
                     ' If PtrToStructure returns Nothing, an empty structure is used, so the
