@@ -28,14 +28,14 @@ Module modDiskMonitor
     Private Const IOCTL_STORAGE_GET_DEVICE_NUMBER = &H2D1080
     Private Const IOCTL_STORAGE_QUERY_PROPERTY = &H2D1400
     Private Const IOCTL_STORAGE_BASE = &H2D
-    Private Const IOCTL_DRIVE_PERFORMANCE = &H70020
+    Private Const IOCTL_DISK_PERFORMANCE = &H70020
 
     Private Const DFP_SEND_DRIVE_COMMAND = &H7C084
     Private Const DFP_RECEIVE_DRIVE_DATA = &H7C088
 
     Private Const SMART_GET_VERSION = &H74080
     ''' <summary>
-    ''' Same value as DFP_RECEIVE_DRIVE_DATA; both names are in use in this module.
+    ''' Same value as DFP_RECEIVE_DRIVE_DATA.
     ''' </summary>
     Private Const SMART_RCV_DRIVE_DATA = &H7C088
     Private Const SMART_ENABLE_SMART_OPERATIONS = &HD8
@@ -737,7 +737,7 @@ Module modDiskMonitor
         If Not CheckDiskInProgress Then
             CheckDiskInProgress = True
             Dim lHandle As Integer
-            Dim iVolume, iLogicalDrive As Integer
+            Dim iVolume, iLogicalDrive, iAttribute As Integer
             Dim iResult As Integer
             Dim bBusType As Byte
             Dim bBusRemovable As Boolean
@@ -991,12 +991,12 @@ Module modDiskMonitor
                                 WriteLog("ID" & vbTab & "Actual/Worst" & vbTab & "Threshold" & vbTab & "Data")
                                 WriteLog("-------------------------------------------------")
                                 If UBound(PhysicalDisk(iCurrentDisk).SMART_Data) > 0 Then
-                                    For iVolume = 1 To UBound(PhysicalDisk(iCurrentDisk).SMART_Data)
-                                        WriteLog(PhysicalDisk(iCurrentDisk).SMART_Data(iVolume).ID & vbTab & _
-                                                  PhysicalDisk(iCurrentDisk).SMART_Data(iVolume).Actual & "/" & PhysicalDisk(iCurrentDisk).SMART_Data(iVolume).Worst & vbTab & _
-                                                  PhysicalDisk(iCurrentDisk).SMART_Data(iVolume).Threshold & vbTab & _
-                                                  PhysicalDisk(iCurrentDisk).SMART_Data(iVolume).Value)
-                                    Next iVolume
+                                    For iAttribute = 1 To UBound(PhysicalDisk(iCurrentDisk).SMART_Data)
+                                        WriteLog(PhysicalDisk(iCurrentDisk).SMART_Data(iAttribute).ID & vbTab & _
+                                                  PhysicalDisk(iCurrentDisk).SMART_Data(iAttribute).Actual & "/" & PhysicalDisk(iCurrentDisk).SMART_Data(iAttribute).Worst & vbTab & _
+                                                  PhysicalDisk(iCurrentDisk).SMART_Data(iAttribute).Threshold & vbTab & _
+                                                  PhysicalDisk(iCurrentDisk).SMART_Data(iAttribute).Value)
+                                    Next iAttribute
                                 End If
                                 WriteLog("-------------------------------------------------")
                             End If
@@ -1253,7 +1253,7 @@ Module modDiskMonitor
         '// Next, do the io control to the physical disk device, using the logical drive device handle.
         Try
             If hLogicalDrive <> INVALID_HANDLE_VALUE Then
-                If DeviceIoControlPerformance(hLogicalDrive, IOCTL_DRIVE_PERFORMANCE, 0, 0, DrivePerformance, Marshal.SizeOf(DrivePerformance), iReturn, 0) Then
+                If DeviceIoControlPerformance(hLogicalDrive, IOCTL_DISK_PERFORMANCE, 0, 0, DrivePerformance, Marshal.SizeOf(DrivePerformance), iReturn, 0) Then
                     CloseDiskHandle(hLogicalDrive)
                     Return True
                 Else
@@ -1275,19 +1275,19 @@ Module modDiskMonitor
 
     End Function
     ''' <summary>
-    ''' bPhysicalDisk is the PhysicalDisk slot index here, not the drive number.
+    ''' Samples the performance counters of every lettered drive on the disk in this slot.
     ''' </summary>
-    Public Sub GetLogicalDrivesPerformance(ByRef bPhysicalDisk As Byte)
+    Public Sub GetLogicalDrivesPerformance(ByRef bDiskArrayIndex As Byte)
 
         On Error Resume Next
 
-        If UBound(PhysicalDisk(bPhysicalDisk).Volume) > 0 Then
+        If UBound(PhysicalDisk(bDiskArrayIndex).Volume) > 0 Then
             Dim iVolume, iLogicalDrive As Integer
-            For iVolume = 1 To UBound(PhysicalDisk(bPhysicalDisk).Volume)
-                If UBound(PhysicalDisk(bPhysicalDisk).Volume(iVolume).LogicalDrive) > 0 Then
-                    For iLogicalDrive = 1 To UBound(PhysicalDisk(bPhysicalDisk).Volume(iVolume).LogicalDrive)
-                        GetLogicalDrivePerformance(PhysicalDisk(bPhysicalDisk).Volume(iVolume).LogicalDrive(iLogicalDrive).Path, PhysicalDisk(bPhysicalDisk).Volume(iVolume).LogicalDrive(iLogicalDrive).Performance)
-                        With PhysicalDisk(bPhysicalDisk).Volume(iVolume).LogicalDrive(iLogicalDrive)
+            For iVolume = 1 To UBound(PhysicalDisk(bDiskArrayIndex).Volume)
+                If UBound(PhysicalDisk(bDiskArrayIndex).Volume(iVolume).LogicalDrive) > 0 Then
+                    For iLogicalDrive = 1 To UBound(PhysicalDisk(bDiskArrayIndex).Volume(iVolume).LogicalDrive)
+                        GetLogicalDrivePerformance(PhysicalDisk(bDiskArrayIndex).Volume(iVolume).LogicalDrive(iLogicalDrive).Path, PhysicalDisk(bDiskArrayIndex).Volume(iVolume).LogicalDrive(iLogicalDrive).Performance)
+                        With PhysicalDisk(bDiskArrayIndex).Volume(iVolume).LogicalDrive(iLogicalDrive)
 
                             ' QueryTime -1 marks a failed sample from
                             ' GetLogicalDrivePerformance; both percentages are then reported
@@ -1356,7 +1356,7 @@ Module modDiskMonitor
     Private Function GetDiskVolumes(ByVal bPhysicalDisk As Byte, ByVal iPhysicalDisk As Integer) As Boolean
         Dim Volumes(0) As String
         Dim Volume As New VolumeInfoStructure
-        Dim lNumberOfLogicalDrives As Short = 0
+        Dim lNumberOfVolumes As Short = 0
         Dim lNumberOfLogicalDrivesArray As Short = 0
 
         Try
@@ -1383,10 +1383,10 @@ Module modDiskMonitor
                     ' are taken, and the GUID is then replaced by the real volume path.
                     If Val(Volume.GUID) = Val(bPhysicalDisk) Then
 
-                        lNumberOfLogicalDrives += 1
-                        ReDim Preserve PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives)
-                        PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives) = Volume
-                        PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives).GUID = Volumes(iVolume)
+                        lNumberOfVolumes += 1
+                        ReDim Preserve PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes)
+                        PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes) = Volume
+                        PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes).GUID = Volumes(iVolume)
 
                         Dim lTotalBytes As Long
                         Dim lResult As Integer
@@ -1397,22 +1397,22 @@ Module modDiskMonitor
                         lResult = GetDiskFreeSpaceEx(Volumes(iVolume), 0, lTotalBytes, lTotalNumberOfFreeBytes)
 
                         If lResult Then
-                            PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives).TotalSize = lTotalBytes
-                            PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives).FreeSize = lTotalNumberOfFreeBytes
+                            PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes).TotalSize = lTotalBytes
+                            PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes).FreeSize = lTotalNumberOfFreeBytes
                         End If
 
                         ' Fills the logical drive entries in place, since the volume is passed
                         ' ByRef.
-                        GetVolumeDrives(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives))
+                        GetVolumeDrives(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes))
 
-                        If UBound(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives).LogicalDrive) > 0 Then
-                            For iLogicalDrive = 1 To UBound(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives).LogicalDrive)
-                                If Len(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives).LogicalDrive(iLogicalDrive).Path) > 0 Then
+                        If UBound(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes).LogicalDrive) > 0 Then
+                            For iLogicalDrive = 1 To UBound(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes).LogicalDrive)
+                                If Len(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes).LogicalDrive(iLogicalDrive).Path) > 0 Then
                                     lNumberOfLogicalDrivesArray += 1
                                     ReDim Preserve PhysicalDisk(iPhysicalDisk).LogicalDrivesArray(lNumberOfLogicalDrivesArray)
                                     ' Only the first two characters are kept, uppercased.
                                     ' Example: "c:\" is stored as "C:".
-                                    PhysicalDisk(iPhysicalDisk).LogicalDrivesArray(lNumberOfLogicalDrivesArray) = UCase(Left(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfLogicalDrives).LogicalDrive(iLogicalDrive).Path, 2))
+                                    PhysicalDisk(iPhysicalDisk).LogicalDrivesArray(lNumberOfLogicalDrivesArray) = UCase(Left(PhysicalDisk(iPhysicalDisk).Volume(lNumberOfVolumes).LogicalDrive(iLogicalDrive).Path, 2))
                                 End If
                             Next iLogicalDrive
                         End If
@@ -1638,13 +1638,13 @@ Module modDiskMonitor
     Public Function ReadSMARTAttributes(ByVal lDiskHandle As Integer, ByVal bDiskArrayIndex As Byte) As Boolean
 
         Dim dwBytesReturned As Integer
-        Dim ScIPS As New SENDCMDINPARAMS_SMARTREAD
-        Dim ScIPSO As New SENDCMDOUTPARAMS_SMARTREAD
+        Dim SendCmd As New SENDCMDINPARAMS_SMARTREAD
+        Dim SendCmdOut As New SENDCMDOUTPARAMS_SMARTREAD
 
         Try
-            ScIPS.cBufferSize = 512
-            ScIPS.bDriveNumber = 0
-            With ScIPS.irDriveRegs
+            SendCmd.cBufferSize = 512
+            SendCmd.bDriveNumber = 0
+            With SendCmd.irDriveRegs
                 .Features = SMART_READ_ATTRIBUTE_VALUES
                 .SectorCount = 1
                 .SectorNumber = 1
@@ -1653,7 +1653,7 @@ Module modDiskMonitor
                 .DriveHead = &HA0
                 .Command = IDE_EXECUTE_SMART_FUNCTION
             End With
-            If DeviceIoControlSMARTRead(lDiskHandle, SMART_RCV_DRIVE_DATA, ScIPS, Marshal.SizeOf(ScIPS), ScIPSO, Marshal.SizeOf(ScIPSO), dwBytesReturned, 0) = 0 Then
+            If DeviceIoControlSMARTRead(lDiskHandle, SMART_RCV_DRIVE_DATA, SendCmd, Marshal.SizeOf(SendCmd), SendCmdOut, Marshal.SizeOf(SendCmdOut), dwBytesReturned, 0) = 0 Then
                 Return False
             End If
 
@@ -1666,22 +1666,22 @@ Module modDiskMonitor
             For i As Integer = 0 To 29
                 ' A zero ID marks an unused entry. The upper bound always holds for a Byte, so
                 ' only the non-zero test filters anything.
-                If ScIPSO.bBuffer(2 + i * 12) > 0 And ScIPSO.bBuffer(2 + i * 12) <= 255 Then
+                If SendCmdOut.bBuffer(2 + i * 12) > 0 And SendCmdOut.bBuffer(2 + i * 12) <= 255 Then
                     lNumberOfAttributes += 1
                     ReDim Preserve PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes)
-                    PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).ID = ScIPSO.bBuffer(2 + i * 12)
-                    PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Worst = ScIPSO.bBuffer(6 + i * 12)
-                    PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Actual = ScIPSO.bBuffer(5 + i * 12)
-                    Select Case ScIPSO.bBuffer(2 + i * 12)
+                    PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).ID = SendCmdOut.bBuffer(2 + i * 12)
+                    PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Worst = SendCmdOut.bBuffer(6 + i * 12)
+                    PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Actual = SendCmdOut.bBuffer(5 + i * 12)
+                    Select Case SendCmdOut.bBuffer(2 + i * 12)
                         Case 4, 9, 193, 195, 200, 225, 241, 242, 246
                             ' For these IDs the raw value is built from five bytes, offsets 7
                             ' to 11 of the entry, least significant byte first. Example: raw
                             ' bytes 16, 39, 0, 0, 0 give 39 × 256 + 16 = 10000.
-                            PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Value = ScIPSO.bBuffer(11 + i * 12) * 4294967296.0 + (ScIPSO.bBuffer(10 + i * 12) * 16777216.0) + (ScIPSO.bBuffer(9 + i * 12) * 65536.0) + (ScIPSO.bBuffer(8 + i * 12) * 256.0) + ScIPSO.bBuffer(7 + i * 12)
+                            PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Value = SendCmdOut.bBuffer(11 + i * 12) * 4294967296.0 + (SendCmdOut.bBuffer(10 + i * 12) * 16777216.0) + (SendCmdOut.bBuffer(9 + i * 12) * 65536.0) + (SendCmdOut.bBuffer(8 + i * 12) * 256.0) + SendCmdOut.bBuffer(7 + i * 12)
                         Case 190, 194
-                            PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Value = ScIPSO.bBuffer(7 + i * 12)
+                            PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Value = SendCmdOut.bBuffer(7 + i * 12)
                         Case Else
-                            PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Value = (ScIPSO.bBuffer(8 + i * 12) * 256.0) + (ScIPSO.bBuffer(7 + i * 12))
+                            PhysicalDisk(bDiskArrayIndex).SMART_Data(lNumberOfAttributes).Value = (SendCmdOut.bBuffer(8 + i * 12) * 256.0) + (SendCmdOut.bBuffer(7 + i * 12))
                     End Select
                 End If
             Next i
@@ -1702,13 +1702,13 @@ Module modDiskMonitor
     ''' </summary>
     Public Function ReadSMARTThresholds(ByVal lDiskHandle As Integer, ByVal bDiskArrayIndex As Byte) As Boolean
         Dim dwBytesReturned As Integer
-        Dim ScIPS As New SENDCMDINPARAMS_SMARTREAD
-        Dim ScIPSO As New SENDCMDOUTPARAMS_SMARTREAD
+        Dim SendCmd As New SENDCMDINPARAMS_SMARTREAD
+        Dim SendCmdOut As New SENDCMDOUTPARAMS_SMARTREAD
 
         Try
-            ScIPS.cBufferSize = 512
-            ScIPS.bDriveNumber = 0
-            With ScIPS.irDriveRegs
+            SendCmd.cBufferSize = 512
+            SendCmd.bDriveNumber = 0
+            With SendCmd.irDriveRegs
                 .Features = SMART_READ_ATTRIBUTE_THRESHOLDS
                 .SectorCount = 1
                 .SectorNumber = 1
@@ -1717,7 +1717,7 @@ Module modDiskMonitor
                 .DriveHead = &HA0
                 .Command = IDE_EXECUTE_SMART_FUNCTION
             End With
-            If DeviceIoControlSMARTRead(lDiskHandle, SMART_RCV_DRIVE_DATA, ScIPS, Marshal.SizeOf(ScIPS), ScIPSO, Marshal.SizeOf(ScIPSO), dwBytesReturned, 0) = 0 Then
+            If DeviceIoControlSMARTRead(lDiskHandle, SMART_RCV_DRIVE_DATA, SendCmd, Marshal.SizeOf(SendCmd), SendCmdOut, Marshal.SizeOf(SendCmdOut), dwBytesReturned, 0) = 0 Then
                 Return False
             End If
 
@@ -1725,10 +1725,10 @@ Module modDiskMonitor
             ' the ID.
             If UBound(PhysicalDisk(bDiskArrayIndex).SMART_Data) > 0 Then
                 For i As Byte = 0 To 29
-                    If ScIPSO.bBuffer(2 + i * 12) > 0 And ScIPSO.bBuffer(2 + i * 12) <= 255 Then
+                    If SendCmdOut.bBuffer(2 + i * 12) > 0 And SendCmdOut.bBuffer(2 + i * 12) <= 255 Then
                         For j As Byte = 1 To UBound(PhysicalDisk(bDiskArrayIndex).SMART_Data)
-                            If PhysicalDisk(bDiskArrayIndex).SMART_Data(j).ID = ScIPSO.bBuffer(2 + i * 12) Then
-                                PhysicalDisk(bDiskArrayIndex).SMART_Data(j).Threshold = ScIPSO.bBuffer(3 + i * 12)
+                            If PhysicalDisk(bDiskArrayIndex).SMART_Data(j).ID = SendCmdOut.bBuffer(2 + i * 12) Then
+                                PhysicalDisk(bDiskArrayIndex).SMART_Data(j).Threshold = SendCmdOut.bBuffer(3 + i * 12)
                                 Exit For
                             End If
                         Next j
@@ -1970,7 +1970,7 @@ Module modDiskMonitor
                                                  Optional ByVal bPerformanceCheck As Boolean = True) As String
         Dim Disks As String = ""
         On Error Resume Next
-        Dim iDisk, iVolume, iLogicalDrive As Short
+        Dim iDisk, iVolume, iLogicalDrive, iAttribute As Short
         If Not PhysicalDisk Is Nothing Then
             If UBound(PhysicalDisk) > 0 Then
                 For iDisk = 1 To UBound(PhysicalDisk)
@@ -2046,11 +2046,11 @@ Module modDiskMonitor
                             Next iVolume
                         End If
                         If bSMARTCheck And UBound(PhysicalDisk(iDisk).SMART_Data) > 0 Then
-                            For iVolume = 1 To UBound(PhysicalDisk(iDisk).SMART_Data)
+                            For iAttribute = 1 To UBound(PhysicalDisk(iDisk).SMART_Data)
                                 ' SMART fields in order: ID, Actual, Worst, Threshold, Value,
                                 ' separated by Chr(1).
-                                Disks = Disks & "SMARTAttribute" & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iVolume).ID & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iVolume).Actual & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iVolume).Worst & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iVolume).Threshold & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iVolume).Value & vbNullChar
-                            Next iVolume
+                                Disks = Disks & "SMARTAttribute" & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iAttribute).ID & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iAttribute).Actual & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iAttribute).Worst & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iAttribute).Threshold & Chr(1) & PhysicalDisk(iDisk).SMART_Data(iAttribute).Value & vbNullChar
+                            Next iAttribute
                         End If
                         ' A non-zero DataRead is taken as the sign that an NVMe log was read.
                         ' After ResetPhysicalDiskParameters the block disappears until the
@@ -2088,13 +2088,13 @@ Module modDiskMonitor
     ''' Returns the 1-based position of the attribute in SMART_Data, or 0 when it is absent or
     ''' the slot index is out of range.
     ''' </summary>
-    Public Function SMARTAttributeExists(ByVal bPhysicalDisk As Byte, ByVal bAttributeID As Byte) As Byte
+    Public Function SMARTAttributeExists(ByVal bDiskArrayIndex As Byte, ByVal bAttributeID As Byte) As Byte
         Dim bAttributeIndex As Byte
         On Error Resume Next
-        If bPhysicalDisk > 0 And bPhysicalDisk <= UBound(PhysicalDisk) Then
-            If UBound(PhysicalDisk(bPhysicalDisk).SMART_Data) > 0 Then
-                For bAttributeIndex = 1 To UBound(PhysicalDisk(bPhysicalDisk).SMART_Data)
-                    If PhysicalDisk(bPhysicalDisk).SMART_Data(bAttributeIndex).ID = bAttributeID Then Return bAttributeIndex
+        If bDiskArrayIndex > 0 And bDiskArrayIndex <= UBound(PhysicalDisk) Then
+            If UBound(PhysicalDisk(bDiskArrayIndex).SMART_Data) > 0 Then
+                For bAttributeIndex = 1 To UBound(PhysicalDisk(bDiskArrayIndex).SMART_Data)
+                    If PhysicalDisk(bDiskArrayIndex).SMART_Data(bAttributeIndex).ID = bAttributeID Then Return bAttributeIndex
                 Next bAttributeIndex
             End If
         End If
