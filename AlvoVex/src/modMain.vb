@@ -345,12 +345,12 @@ Module modMain
             If String.IsNullOrWhiteSpace(sPath) Then Return (defaultValue)
             ' The 64-bit view makes a 32-bit process read the same keys as a 64-bit one instead of
             ' the WOW6432Node copy.
-            Using regLastStartedKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Root, Microsoft.Win32.RegistryView.Registry64)
-                Using regActualkey = regLastStartedKey.OpenSubKey(sPath, False)
-                    If regActualkey Is Nothing Then
+            Using regBaseKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Root, Microsoft.Win32.RegistryView.Registry64)
+                Using regSubKey = regBaseKey.OpenSubKey(sPath, False)
+                    If regSubKey Is Nothing Then
                         Return (defaultValue)
                     Else
-                        Return regActualkey.GetValue(sValue, defaultValue)
+                        Return regSubKey.GetValue(sValue, defaultValue)
                     End If
                 End Using
             End Using
@@ -445,14 +445,13 @@ Module modMain
 
         ' Up to 6 writes, 500 ms apart. After that the line is dropped without an error.
         Do
-            Dim _tryCount = 1
-            Dim _fileinUse As Boolean = False
+            Dim fileInUse As Boolean = False
             Try
                 IO.File.AppendAllText(strFilePath, LogString, System.Text.Encoding.UTF8)
             Catch ex As Exception
-                _fileinUse = True
+                fileInUse = True
             End Try
-            If Not _fileinUse OrElse Count >= 5 Then
+            If Not fileInUse OrElse Count >= 5 Then
                 Exit Do
             Else
                 System.Threading.Thread.Sleep(500) 'wait for 500 milliseconds
